@@ -109,12 +109,13 @@ Public Class USB_RTCsetterTests
 
     <Fact>
     Public Sub CommandWhileClosedIsNotSent()
+        Set_Time("123456")
         USB_Read()
         USB_Close()
         Assert.Equal("", Set_Time("111111"))
         Assert.Equal(-1S, flg)
         USB_Open()
-        Assert.NotEqual("111111" & vbCr, Get_Time())
+        Assert.Equal("123456" & vbCr, Get_Time())
     End Sub
 
     <Fact>
