@@ -201,9 +201,9 @@ Module USB_RTCsetter
         'no = 0 to 7
 
         Call Sleep(1)
-        ' Hex does not pad, so sw=&H1A, no=3 sends "S1A3" and sw=5, no=3 sends "S53". The reply is
-        ' "" when the exchange timed out.
-        flg = UsbSndGetRep("S" & Hex(sw) & Hex(no), 0)
+        ' sw goes as two hex digits, so sw=&H1A, no=3 sends "S1A3" and sw=5, no=3 sends "S053". The
+        ' reply is "" when the exchange timed out.
+        flg = UsbSndGetRep("S" & Right("0" & Hex(sw), 2) & Hex(no), 0)
         Get_SW = gRcv
 
     End Function
@@ -217,7 +217,7 @@ Module USB_RTCsetter
 
         Call Sleep(1)
         ' dt is appended unchanged after the switch and number digits.
-        flg = UsbSndGetRep("S" & Hex(sw) & Hex(no) & dt, 0)
+        flg = UsbSndGetRep("S" & Right("0" & Hex(sw), 2) & Hex(no) & dt, 0)
         Set_SW = gRcv
 
     End Function
@@ -230,7 +230,7 @@ Module USB_RTCsetter
         'no = 0 to 7
 
         Call Sleep(1)
-        flg = UsbSndGetRep("F" & Hex(sw) & Hex(no), 0)
+        flg = UsbSndGetRep("F" & Right("0" & Hex(sw), 2) & Hex(no), 0)
         Get_SFT = gRcv
 
     End Function
@@ -243,7 +243,7 @@ Module USB_RTCsetter
         'no = 0 to 7
 
         Call Sleep(1)
-        flg = UsbSndGetRep("F" & Hex(sw) & Hex(no) & dt, 0)
+        flg = UsbSndGetRep("F" & Right("0" & Hex(sw), 2) & Hex(no) & dt, 0)
         Set_SFT = gRcv
 
     End Function

@@ -49,12 +49,15 @@ Public Class USB_RTCsetterTests
         Assert.Equal("FF" & vbCr, Set_SW(&H1A, 3, "1FF"))
         Assert.Equal("FF" & vbCr, Get_SW(&H1A, 3))
         Assert.Equal(0S, flg)
+        Assert.Equal("7F" & vbCr, Set_SW(5, 3, "7F"))
+        Assert.Equal("7F" & vbCr, Get_SW(5, 3))
     End Sub
 
     <Fact>
     Public Sub ShiftDipIsSetAndReadApartFromSwitches()
         Assert.Equal("5A" & vbCr, Set_SFT(&H1A, 3, "5A"))
         Assert.Equal("5A" & vbCr, Get_SFT(&H1A, 3))
+        Assert.Equal("5A" & vbCr, Set_SFT(5, 3, "5A"))
         Assert.Equal("00" & vbCr, Get_SW(&H1A, 3))
     End Sub
 
