@@ -350,7 +350,7 @@ Module USB_RTCsetter
         Dim Rcvdat As String
 
         If OpenFlag = False Then
-            UsbSndGetRep = -1
+            UsbSndGetRep = INVALID_HANDLE_VALUE
             Exit Function
         End If
 
