@@ -347,7 +347,6 @@ Module USB_RTCsetter
 
         Dim ercd As Short
         Dim retryCnt As Short
-        Dim Rcvdat As String
 
         If OpenFlag = False Then
             UsbSndGetRep = INVALID_HANDLE_VALUE
@@ -376,7 +375,6 @@ Module USB_RTCsetter
             ' Reads and discards one pending reply, so a late reply to the first attempt is not
             ' taken as the reply to the resend.
             Call ReadDataViaBulkTransfer()
-            Rcvdat = gRcv
 
         Loop
         UsbSndGetRep = ercd
@@ -451,11 +449,10 @@ Wh1:
     Private Sub PlaySound()
 
         Dim wsound As String
-        Dim ererr As Short
         wsound = "ATNsound.wav"
         ' Flag 1 plays the sound asynchronously. The file name is resolved from the current
         ' directory.
-        ererr = sndPlaySound(wsound, 1)
+        Call sndPlaySound(wsound, 1)
 
     End Sub
 
